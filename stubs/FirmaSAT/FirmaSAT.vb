@@ -1,6 +1,5 @@
 ' Stand-in for the vendor's FirmaSAT library (no registry serves it): only the members that
 ' ValidadorCFDI.vb calls, doing the real work with System.Xml and System.Security.Cryptography.
-
 Namespace FirmaSAT
     Public Enum XmlOption
         [Default] = 0
@@ -104,13 +103,8 @@ Namespace FirmaSAT
             Return codigoError
         End Function
 
-        Friend Shared Function Certificado(ByVal rutaOBase64 As String) As X509Certificate2
-            If IO.File.Exists(rutaOBase64) Then Return New X509Certificate2(IO.File.ReadAllBytes(rutaOBase64))
-            Return New X509Certificate2(Convert.FromBase64String(rutaOBase64))
-        End Function
-
         Public Shared Function QueryCert(ByVal rutaOBase64 As String, ByVal consulta As Query) As String
-            Dim cert As X509Certificate2 = Certificado(rutaOBase64)
+            Dim cert As New X509Certificate2(If(IO.File.Exists(rutaOBase64), IO.File.ReadAllBytes(rutaOBase64), Convert.FromBase64String(rutaOBase64)))
             Select Case consulta
                 Case Query.NotBefore
                     Return cert.NotBefore.ToUniversalTime().ToString("yyyy-MM-dd'T'HH:mm:ss'Z'", Globalization.CultureInfo.InvariantCulture)
@@ -142,7 +136,7 @@ Namespace FirmaSAT
 
         Public Shared Function VerifySignature(ByVal rutaXml As String, ByVal rutaCertificado As String) As Integer
             Dim nodo As XmlElement = Timbre(rutaXml)
-            If nodo Is Nothing OrElse Not nodo.HasAttribute("SelloSAT") AndAlso Not nodo.HasAttribute("selloSAT") Then Return 31
+            If nodo Is Nothing Then Return 31
             Dim hash As String = If(nodo.HasAttribute("version"), "SHA1", "SHA256")
             Return Sat.Verificar(IO.File.ReadAllBytes(rutaCertificado), Sat.Cadena({nodo}, {"sellosat"}), nodo.GetAttribute(If(hash = "SHA1", "selloSAT", "SelloSAT")), hash, 32)
         End Function
@@ -159,7 +153,7 @@ Namespace FirmaSAT
                 Case 16 : Return "Faltan los nodos Conceptos y Concepto"
                 Case 21 : Return "El Comprobante no tiene Sello o Certificado"
                 Case 22 : Return "El Sello del Comprobante no corresponde a la cadena original"
-                Case 31 : Return "El Comprobante no tiene un TimbreFiscalDigital con SelloSAT"
+                Case 31 : Return "El Comprobante no tiene TimbreFiscalDigital"
                 Case 32 : Return "El SelloSAT no corresponde a la cadena original del timbre"
                 Case Else : Return "Error " & codigo
             End Select
