@@ -52,12 +52,20 @@ Public Class Entorno
     End Sub
 
     'La cadena de design.md: || y los valores de los atributos en orden del documento, unidos por |, y ||
-    Public Shared Function Cadena(ByVal atributos As XmlNodeList, ByVal excluidos As String()) As String
+    Private Shared Function Cadena(ByVal atributos As XmlNodeList, ByVal excluidos As String()) As String
         Dim valores As New List(Of String)
         For Each atributo As XmlAttribute In atributos
             If atributo.Prefix <> "xsi" AndAlso Not excluidos.Contains(atributo.Name.ToLower()) Then valores.Add(Text.RegularExpressions.Regex.Replace(atributo.Value.Trim(), "\s+", " "))
         Next
         Return "||" & String.Join("|", valores) & "||"
+    End Function
+
+    Public Shared Function CadenaOriginal(ByVal doc As XmlDocument) As String
+        Return Cadena(doc.SelectNodes("//@*[not(parent::*[local-name()='TimbreFiscalDigital'])]"), {"sello", "certificado"})
+    End Function
+
+    Public Shared Function CadenaTimbre(ByVal doc As XmlDocument) As String
+        Return Cadena(doc.SelectNodes("//*[local-name()='TimbreFiscalDigital']/@*"), {"sellosat"})
     End Function
 
     Private Function Sellar(ByVal llave As String, ByVal cadena As String) As String
@@ -77,9 +85,9 @@ Public Class Entorno
             $"Version=""1.1"" UUID=""{uuid}"" FechaTimbrado=""{If(fechaTimbrado, Date.Now):yyyy-MM-ddTHH:mm:ss}"" RfcProvCertif=""SPR190613I52"" SelloCFD="""" NoCertificadoSAT=""00001000000509846663"" SelloSAT=""""/></cfdi:Complemento></cfdi:Comprobante>")
         Dim timbre As XmlElement = doc.GetElementsByTagName("tfd:TimbreFiscalDigital")(0)
         If uuid Is Nothing Then timbre.RemoveAttribute("UUID")
-        doc.DocumentElement.SetAttribute("Sello", Sellar("emisor", Cadena(doc.SelectNodes("//@*[not(parent::*[local-name()='TimbreFiscalDigital'])]"), {"sello", "certificado"})))
+        doc.DocumentElement.SetAttribute("Sello", Sellar("emisor", CadenaOriginal(doc)))
         timbre.SetAttribute("SelloCFD", doc.DocumentElement.GetAttribute("Sello"))
-        timbre.SetAttribute("SelloSAT", Sellar("pac", Cadena(timbre.SelectNodes("@*"), {"sellosat"})))
+        timbre.SetAttribute("SelloSAT", Sellar("pac", CadenaTimbre(doc)))
         Return "<?xml version=""1.0"" encoding=""UTF-8""?>" & doc.OuterXml
     End Function
 
