@@ -91,6 +91,7 @@ Module ValidadorCFDI
         Dim lPos As Integer = 0
 
         sLine = objReader.ReadToEnd()
+        objReader.Close()
 
         If Not sLine Is Nothing Then
 
@@ -205,6 +206,7 @@ Module ValidadorCFDI
                         ValidarTFD = False
                     End If
                 End If
+                objReader.Peek()
                 If objReader.CurrentEncoding.GetType.ToString = "System.Text.UTF8Encoding" Then
                     indice = InStr(XmlRespuesta, "</ValidacionCFDI>")
                     XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<Codificacion>UTF8</Codificacion>")
@@ -212,8 +214,9 @@ Module ValidadorCFDI
                     ok = "1"
                     okRef = "El documento XML no se encuentra en codificaión UTF8"
                     indice = InStr(XmlRespuesta, "</ValidacionCFDI>")
-                    XmlRespuesta = XmlRespuesta.Insert(indice - 1, CDbl("<Ok>" & ok.ToString & "</Ok><OkRef>") + CDbl("<OkRef>"))
+                    XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<Ok>" & ok.ToString & "</Ok><OkRef>" & okRef & "</OkRef>")
                 End If
+                objReader.Close()
 
                 If import11 = 0 Then
                     If validarFechaSat Then
@@ -276,12 +279,12 @@ Module ValidadorCFDI
                 'Cuando el SAT indica que los comprobantes son validos, se valida contra la cadena original generada por la aplicacion
                 'Para ello se usan las hojas de estilo de acuerdo a la dispocisiones del SAT
                 If musarfirmaSat Then
-                    cadenaOriginal = FirmaSAT.Sat.MakePipeStringFromXml(mRutaArchivo)
+                    cadenaOriginal = FirmaSAT.Sat.MakePipeStringFromXml(mRutaArchivo).Replace("&", "&amp;")
                     cadenaOriginal = cadenaOriginal.Replace("<", "&lt;")
                     cadenaOriginal = cadenaOriginal.Replace(">", "&gt;")
 
                 Else
-                    cadenaOriginal = m_CadenaOriginal
+                    cadenaOriginal = m_CadenaOriginal.Replace("&", "&amp;")
                 End If
 
                 If cadenaOriginal.Trim.Length > 0 Then
@@ -359,7 +362,7 @@ Module ValidadorCFDI
                     End If
                 End If
                 indice = InStr(XmlRespuesta, "</ValidacionCFDI>")
-                XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<RfcEmisor>" & rfcEmisor & "</RfcEmisor><RfcReceptor>" & rfcReceptor & "</RfcReceptor>")
+                XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<RfcEmisor>" & ValidaCaracteres(rfcEmisor) & "</RfcEmisor><RfcReceptor>" & ValidaCaracteres(rfcReceptor) & "</RfcReceptor>")
 
                 rfcEmisor = rfcEmisor.Replace("&", "&amp;")
                 rfcReceptor = rfcReceptor.Replace("&", "&amp;")
@@ -475,7 +478,7 @@ Module ValidadorCFDI
                                         "<CertificadoUsado>" & certificadoHex & "</CertificadoUsado>" &
                                         "<ValidoDesde>" & desde & "</ValidoDesde>" &
                                         "<ValidoHasta>" & hasta & "</ValidoHasta>" &
-                                        "<NombreEmisor>" & Nombre & "</NombreEmisor>" &
+                                        "<NombreEmisor>" & ValidaCaracteres(Nombre) & "</NombreEmisor>" &
                                         "</CertificadoEmisor>"
                 Dim fechacfdi As Date
 
@@ -598,7 +601,7 @@ Module ValidadorCFDI
             Dim fechatimbrado As String
             Dim moneda As String
             Dim tipocambio As String
-            If version >= 30 Then
+            If version >= 33 Then
                 total = FirmaSAT.Sat.GetXmlAttribute(mRutaArchivo, "Total", "Comprobante")
             Else
                 total = FirmaSAT.Sat.GetXmlAttribute(mRutaArchivo, "total", "Comprobante")
@@ -677,8 +680,8 @@ Module ValidadorCFDI
                     rutaXslt = Application.StartupPath & "\XSLT\cadenaoriginal_3_3.xslt"
                 End If
             End If
-            certiBase64 = FirmaSAT.Sat.GetXmlAttribute(rutaXml, "certificado", "Comprobante")
-            sello = FirmaSAT.Sat.GetXmlAttribute(rutaXml, "sello", "Comprobante")
+            certiBase64 = FirmaSAT.Sat.GetXmlAttribute(rutaXml, If(version >= 33, "Certificado", "certificado"), "Comprobante")
+            sello = FirmaSAT.Sat.GetXmlAttribute(rutaXml, If(version >= 33, "Sello", "sello"), "Comprobante")
         End If
 
         Dim selloFormateado As String
@@ -777,6 +780,7 @@ Module ValidadorCFDI
             ' Close the file
             fs.Close()
         Catch Ex As Exception
+            Throw
         End Try
 
     End Sub
@@ -813,9 +817,11 @@ Module ValidadorCFDI
             Dim myOutReader As String = myOutput.ReadToEnd()
             sSalida = myOutReader
             myOutput.Close()
+            proc.WaitForExit()
+            proc.Close()
             Ejecutar = sSalida
         Catch ex As Exception
-            Ejecutar = sSalida
+            Throw
 
         End Try
     End Function
@@ -867,14 +873,14 @@ Module ValidadorCFDI
             End If
         End If
 
-        If stringreceipt.IndexOf("\donat.xsd ") <> 0 Then
+        If stringreceipt.IndexOf("\donat.xsd ") >= 0 Then
             archivosdev = "\donat.xsd "
         Else
             archivosdev = "\donat11.xsd "
         End If
 
         archxsdnom = "\nomina11.xsd "
-        If stringreceipt.IndexOf("\ventavehiculos.xsd ") <> 0 Then
+        If stringreceipt.IndexOf("\ventavehiculos.xsd ") >= 0 Then
             archivovehiculos = "\ventavehiculos.xsd "
         Else
             archivovehiculos = "\ventavehiculos11.xsd "
@@ -913,7 +919,7 @@ Module ValidadorCFDI
             rutaxsd & "\certificadodedestruccion.xsd http://www.sat.gob.mx/renovacionysustitucionvehiculos " & rutaxsd &
             "\renovacionysustitucionvehiculos.xsd http://www.sat.gob.mx/arteantiguedades " & rutaxsd & "\obrasarteantiguedades.xsd http://www.sat.gob.mx/acreditamiento " & rutaxsd &
             "\AcreditamientoIEPS10.xsd http://www.sat.gob.mx/ComercioExterior " & rutaxsd & "\ComercioExterior10.xsd http://www.sat.gob.mx/ComercioExterior11 " & rutaxsd &
-            "\ComercioExterior11.xsd http://www.sat.gob.mx/EstadoDeCuentaCombustible" & rutaxsd & "\ecc11.xsd http://www.sat.gob.mx/EstadoDeCuentaCombustible12" & rutaxsd & "\ecc12.xsd http://www.sat.gob.mx/Pagos " &
+            "\ComercioExterior11.xsd http://www.sat.gob.mx/EstadoDeCuentaCombustible " & rutaxsd & "\ecc11.xsd http://www.sat.gob.mx/EstadoDeCuentaCombustible12 " & rutaxsd & "\ecc12.xsd http://www.sat.gob.mx/Pagos " &
             rutaxsd & "\Pagos10.xsd http://www.sat.gob.mx/Pagos20 " & rutaxsd & "\Pagos20.xsd http://www.sat.gob.mx/CartaPorte20 " & rutaxsd & "\CartaPorte20.xsd http://www.sat.gob.mx/cfd/3 " & rutaxsd & archivoxsd & "http://www.sat.gob.mx/cfd/4 " & rutaxsd & archivoxsd & "http://www.sat.gob.mx/donat " & rutaxsd & archivosdev & "http://www.sat.gob.mx/donat " & rutaxsd &
             archivosdev & "http://www.sat.gob.mx/ine " & rutaxsd & "\INE11.xsd http://www.sat.gob.mx/ventavehiculos " & rutaxsd & archivovehiculos &
             "http://www.sat.gob.mx/TimbreFiscalDigital " & rutaxsd & archxsdtfd & """"

@@ -11,7 +11,7 @@ Public Class Entorno
 
     Public Sub New()
         IO.Directory.CreateDirectory(Carpeta)
-        Certificado("emisor", "/CN=ESCUELA KEMPER URGATE/O=ESCUELA KEMPER URGATE SA/x500UniqueIdentifier=EKU9003173C9 \/ XIQB891116QE4", "30001000000500003416")
+        Certificado("emisor", "/CN=ESCUELA KEMPER URGATE & CIA/O=ESCUELA KEMPER URGATE SA/x500UniqueIdentifier=EKU9003173C9 \/ XIQB891116QE4", "30001000000500003416")
         Certificado("pac", "/CN=SAT/O=PAC DE PRUEBA SA/x500UniqueIdentifier=SPR190613I52", "00001000000509846663")
         IO.File.WriteAllText(Ruta("registro.txt"), UuidVigente & "|EKU9003173C9|XAXX010101000|116|Vigente" & vbLf &
                              UuidCancelado.ToLower() & "|EKU9003173C9|XAXX010101000|116.000|Cancelado" & vbLf)

@@ -46,6 +46,38 @@ Public Class ValidadorCFDITests
     End Sub
 
     <Fact>
+    Public Sub SinPoderEscribirElSelloNoDaVeredicto()
+        Dim programa As String = entorno.Programa()
+        Dim archivo As String = IO.Path.Combine(programa, "factura.xml")
+        IO.File.WriteAllText(archivo, entorno.Factura())
+        IO.Directory.CreateDirectory(IO.Path.Combine(programa, "sello.txt"))
+        Dim respuesta As String = Entorno.Ejecutar(programa, archivo)
+        Assert.DoesNotContain("<ValidacionSelloCFD>", respuesta)
+        Assert.Contains("<Ok>300</Ok>", respuesta)
+    End Sub
+
+    <Fact>
+    Public Sub FacturaQueNoEstaEnUtf8LoDice()
+        Dim programa As String = entorno.Programa()
+        Dim archivo As String = IO.Path.Combine(programa, "factura.xml")
+        IO.File.WriteAllText(archivo, entorno.Factura().Replace("encoding=""UTF-8""", "encoding=""UTF-16"""), Text.Encoding.Unicode)
+        Dim respuesta As String = Entorno.Ejecutar(programa, archivo)
+        Assert.DoesNotContain("<Codificacion>", respuesta)
+        Assert.Contains("<Ok>1</Ok><OkRef>El documento XML no se encuentra en codificaión UTF8</OkRef>", respuesta)
+    End Sub
+
+    <Theory>
+    <InlineData("USARFIRMASAT=0")>
+    <InlineData("USARFIRMASAT=1")>
+    Public Sub RfcConAmpersandDaUnaRespuestaBienFormada(ByVal ini As String)
+        Dim respuesta As New XmlDocument()
+        respuesta.LoadXml(entorno.Validar(entorno.Factura().Replace("Rfc=""EKU9003173C9""", "Rfc=""E&amp;U9003173C9"""), ini))
+        Assert.Equal("E&U9003173C9", respuesta.SelectSingleNode("//RfcEmisor").InnerText)
+        Assert.Contains("|E&U9003173C9|", respuesta.SelectSingleNode("//CadenaOriginal").InnerText)
+        Assert.Contains("URGATE & CIA", respuesta.SelectSingleNode("//NombreEmisor").InnerText)
+    End Sub
+
+    <Fact>
     Public Sub TimbreSinUuidEsInvalidoYReintentarUsaLaOtraValidacion()
         Dim factura As String = entorno.Factura(uuid:=Nothing)
         Assert.Contains("<ValidacionEstructura>Invalido</ValidacionEstructura>", entorno.Validar(factura))
