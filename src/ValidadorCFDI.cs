@@ -98,6 +98,7 @@ namespace ValidadorCFDI
             int lo_que_mide;
 
             resultado = sr.ReadToEnd();
+            sr.Close();
 
             if (resultado != null)
             {
@@ -202,6 +203,7 @@ namespace ValidadorCFDI
                         }
                     }
 
+                    sr_Renamed.Peek();
                     if (sr_Renamed.CurrentEncoding.GetType().ToString() == "System.Text.UTF8Encoding")
                     {
                         posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
@@ -212,8 +214,9 @@ namespace ValidadorCFDI
                         ok = "1";
                         okRef = "El documento XML no se encuentra en codificaión UTF8";
                         posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
-                        XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, Convert.ToString(Convert.ToDouble("<Ok>" + ok.ToString() + "</Ok><OkRef>") + Convert.ToDouble("<OkRef>")));
+                        XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, "<Ok>" + ok.ToString() + "</Ok><OkRef>" + okRef + "</OkRef>");
                     }
+                    sr_Renamed.Close();
 
                     if (!esTFD)
                     {
@@ -272,8 +275,8 @@ namespace ValidadorCFDI
                         }
                         else
                         {
-                            ok = ok;
-                            okRef = okRef;
+                            ok = Convert.ToString(codigo);
+                            okRef = "Error al validar el sello";
                         }
                     }
 
@@ -287,13 +290,13 @@ namespace ValidadorCFDI
 
                     if (Usasxlt)
                     {
-                        systemCadena = Sat.MakePipeStringFromXml(mRutaArchivo);
+                        systemCadena = Sat.MakePipeStringFromXml(mRutaArchivo).Replace("&", "&amp;");
                         systemCadena = systemCadena.Replace("<", "&lt;");
                         systemCadena = systemCadena.Replace(">", "&gt;");
                     }
                     else
                     {
-                        systemCadena = m_CadenaOriginal;
+                        systemCadena = m_CadenaOriginal.Replace("&", "&amp;");
                     }
 
                     if (systemCadena.Trim().Length > 0)
@@ -371,7 +374,7 @@ namespace ValidadorCFDI
                     }
 
                     posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
-                    XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, "<RfcEmisor>" + RfcEmisor + "</RfcEmisor>" + "<RfcReceptor>" + RfcReceptor + "</RfcReceptor>");
+                    XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, "<RfcEmisor>" + ValidaCaracteres(RfcEmisor) + "</RfcEmisor>" + "<RfcReceptor>" + ValidaCaracteres(RfcReceptor) + "</RfcReceptor>");
                     RfcEmisor = RfcEmisor.Replace("&", "&amp;");
                     RfcReceptor = RfcReceptor.Replace("&", "&amp;");
                     string cadena = "?re=" + RfcEmisor + "&rr=" + RfcReceptor + "&tt=" + Total.ToString() + "&id=" + UUID;
@@ -509,7 +512,7 @@ namespace ValidadorCFDI
                         "<CertificadoReportado>" + NoSerieConFormato + "</CertificadoReportado>" + "<CertificadoUsado>" + NoSerie + "</CertificadoUsado>" +
                         "<ValidoDesde>" + ValidoDesde + "</ValidoDesde>" +
                         "<ValidoHasta>" + ValidoHasta + "</ValidoHasta>" +
-                        "<NombreEmisor>" + NombreSujeto + "</NombreEmisor></CertificadoEmisor>";
+                        "<NombreEmisor>" + ValidaCaracteres(NombreSujeto) + "</NombreEmisor></CertificadoEmisor>";
                     FechaEmision = DateTime.Parse(aux);
                     FechaDesde = DateTime.Parse(ValidoDesde);
                     FechaHasta = DateTime.Parse(ValidoHasta);
@@ -615,7 +618,7 @@ namespace ValidadorCFDI
                 string xmlType;
 
                 xmlType = Convert.ToString(Sat.XmlReceiptVersion(mRutaArchivo));
-                if (Convert.ToDouble(xmlType) >= 30)
+                if (Convert.ToDouble(xmlType) >= 33)
                     Total = Sat.GetXmlAttribute(mRutaArchivo, "Total", "Comprobante");
                 else
                 {
@@ -716,7 +719,7 @@ namespace ValidadorCFDI
             ConstruirArchivoTextoSinBom(archivoSello, acuse);
 
             rutaOpenSSL = directorioExe + @"\openssl.exe";
-            regreso = "enc -base64 -d -in " + archivoSello + " -out " + rutaSello;
+            regreso = "enc -base64 -d -in \"" + archivoSello + "\" -out \"" + rutaSello + "\"";
             Ejecutar(rutaOpenSSL, regreso);
             libreriaSellos = new SelloCFDI.SelloCFDI();
             libreriaSellos = new SelloCFDI.SelloCFDI();
@@ -742,7 +745,7 @@ namespace ValidadorCFDI
             archivoCertificadoPem = directorioExe + @"\certificado2.txt";
             ConstruirArchivoTextoSinBom(archivoCerPem, archivoCer);
 
-            comandoOpenSSL = "x509 -in " + archivoCerPem + " -pubkey -noout";
+            comandoOpenSSL = "x509 -in \"" + archivoCerPem + "\" -pubkey -noout";
             string programa = directorioExe + @"\openssl.exe";
             tmpString1 = Ejecutar(programa, comandoOpenSSL);
             string cerTemp = tmpString1 + archivoCer;
@@ -761,11 +764,11 @@ namespace ValidadorCFDI
             }
             if ((Convert.ToDouble(xmlVersion) >= 30) & (Convert.ToDouble(xmlVersion) <= 32))
             {
-                comandoOpenSSL = "dgst -sha1 -verify " + archivoCertificadoPem + " -signature " + rutaSello + " " + archivoValidarSello;
+                comandoOpenSSL = "dgst -sha1 -verify \"" + archivoCertificadoPem + "\" -signature \"" + rutaSello + "\" \"" + archivoValidarSello + "\"";
             }
             else
             {
-                comandoOpenSSL = "dgst -sha256 -verify " + archivoCertificadoPem + " -signature " + rutaSello + " " + archivoValidarSello;
+                comandoOpenSSL = "dgst -sha256 -verify \"" + archivoCertificadoPem + "\" -signature \"" + rutaSello + "\" \"" + archivoValidarSello + "\"";
             }
             regreso = Ejecutar(programa, comandoOpenSSL);
             if (regreso.Contains("Verified OK"))
@@ -788,6 +791,7 @@ namespace ValidadorCFDI
             }
             catch (Exception ex)
             {
+                throw;
             }
         }
         public static void ConstruirArchivoTextoUTF8(string fileName, string data)
@@ -824,11 +828,13 @@ namespace ValidadorCFDI
                 resultadoExec = Lector.ReadToEnd();
                 valor_regreso = resultadoExec;
                 Lector.Close();
+                proceso.WaitForExit();
+                proceso.Close();
                 resultado = valor_regreso;
             }
             catch (Exception ex)
             {
-                resultado = valor_regreso;
+                throw;
             }
             return resultado;
         }
@@ -858,11 +864,11 @@ namespace ValidadorCFDI
                     tdf = "\\TimbreFiscalDigitalv11.xsd";
                 }
             }
-            if (contenidoXml.IndexOf("\\donat.xsd ") != 0)
+            if (contenidoXml.IndexOf("\\donat.xsd ") >= 0)
                 llavecfdi = "\\donat.xsd ";
             else
                 llavecfdi = "\\donat11.xsd ";
-            if (contenidoXml.IndexOf("\\ventavehiculos.xsd ") != 0)
+            if (contenidoXml.IndexOf("\\ventavehiculos.xsd ") >= 0)
                 llavetfd = "\\ventavehiculos.xsd ";
             else
                 llavetfd = "\\ventavehiculos11.xsd ";
@@ -890,7 +896,7 @@ namespace ValidadorCFDI
                 rutaDownload + "\\consumodecombustibles.xsd http://www.sat.gob.mx/valesdedespensa " + rutaDownload + "\\valesdedespensa.xsd http://www.sat.gob.mx/aerolineas " + rutaDownload + "\\aerolineas.xsd http://www.sat.gob.mx/notariospublicos " + rutaDownload +
                 "\\notariospublicos.xsd http://www.sat.gob.mx/vehiculousado " + rutaDownload + "\\vehiculousado.xsd http://www.sat.gob.mx/servicioparcialconstruccion " + rutaDownload + "\\servicioparcialconstruccion.xsd http://www.sat.gob.mx/certificadodestruccion " + rutaDownload +
                 "\\certificadodedestruccion.xsd http://www.sat.gob.mx/renovacionysustitucionvehiculos " + rutaDownload + "\\renovacionysustitucionvehiculos.xsd http://www.sat.gob.mx/arteantiguedades " + rutaDownload + "\\obrasarteantiguedades.xsd http://www.sat.gob.mx/acreditamiento " +
-                rutaDownload + "\\AcreditamientoIEPS10.xsd http://www.sat.gob.mx/ComercioExterior " + rutaDownload + "\\ComercioExterior10.xsd http://www.sat.gob.mx/ComercioExterior11 " + rutaDownload + "\\ComercioExterior11.xsd http://www.sat.gob.mx/EstadoDeCuentaCombustible" + rutaDownload + "\\ecc11.xsd http://www.sat.gob.mx/Pagos " + rutaDownload + "\\Pagos10.xsd http://www.sat.gob.mx/cfd/3 " +
+                rutaDownload + "\\AcreditamientoIEPS10.xsd http://www.sat.gob.mx/ComercioExterior " + rutaDownload + "\\ComercioExterior10.xsd http://www.sat.gob.mx/ComercioExterior11 " + rutaDownload + "\\ComercioExterior11.xsd http://www.sat.gob.mx/EstadoDeCuentaCombustible " + rutaDownload + "\\ecc11.xsd http://www.sat.gob.mx/Pagos " + rutaDownload + "\\Pagos10.xsd http://www.sat.gob.mx/cfd/3 " +
                 rutaDownload + cfdi + "http://www.sat.gob.mx/donat " + rutaDownload + llavecfdi + "http://www.sat.gob.mx/donat " + rutaDownload + llavecfdi + "http://www.sat.gob.mx/ine " + rutaDownload + "\\INE11.xsd http://www.sat.gob.mx/ventavehiculos " + rutaDownload + llavetfd + "http://www.sat.gob.mx/ventavehiculos " + rutaDownload + llavetfd + "http://www.sat.gob.mx/TimbreFiscalDigital " + rutaDownload + tdf + "\"";
             strEspacioNS = "xmlns:schemaLocation=\"";
             inicioNS = contenidoXml.IndexOf(strEspacioNS);
