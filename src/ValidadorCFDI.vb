@@ -31,13 +31,12 @@ Module ValidadorCFDI
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
             If args.Length > 0 Then
-                arg1 = args(0).ToString
+                arg1 = args(0)
                 arg2 = Application.StartupPath & "\CertificadosPAC"
 
 
                 If IO.File.Exists(arg1) And IO.Directory.Exists(arg2) Then
                     mRutaArchivo = arg1
-                    xmlDoc = IO.File.ReadAllText(mRutaArchivo)
                     xmlDoc = IO.File.ReadAllText(mRutaArchivo)
                     Dim posRet As Integer = xmlDoc.IndexOf("<?xml")
                     If posRet > 1 Then
@@ -64,7 +63,7 @@ Module ValidadorCFDI
                     End If
 
                     If args.Length = 2 Then
-                        ConstruirArchivoTexto(args(1).ToString, XmlRespuesta)
+                        ConstruirArchivoTexto(args(1), XmlRespuesta)
                     End If
                     Console.WriteLine(XmlRespuesta)
                 Else
@@ -86,7 +85,6 @@ Module ValidadorCFDI
         Dim strValores As String
         Dim aPos As Integer
         Dim strValor As String
-        Dim sSearch As String = ""
 
         Dim lPos As Integer = 0
 
@@ -112,33 +110,21 @@ Module ValidadorCFDI
         Dim strOriginal As String
         Dim patron As Long
         Dim version As String
-        Dim xmlxslt As String
         Dim objReader As System.IO.StreamReader
         Dim cadenaOriginal As String
-        Dim newCadena As String
         Dim rfcEmisor As String
-        Dim CertificadoSat As String
-        Dim nombre As String
         Dim indice As Long
         Dim uuid As String
         Dim rfcReceptor As String
         Dim total As String
         Dim cadenauuid As String
-        Dim rutaacertificado As String
         Dim cadenaorig2 As String = ""
         Dim fechacomprobante As String
         Dim fechatimbrado As Date
-        Dim fechaPac As String
-        Dim fechaHasta As String
         Dim estadoCfdi As String
         Dim import11 As Boolean = False
         Dim obtenerValidez As Long
-        Dim fecha As Date
-        Dim fechaDesdePac As Date
-        Dim noCertificadoPac As String
         Dim validarCert As Boolean
-        Dim nomCer As String
-        Dim validarFechaSat As Boolean
         Dim serieCertificado As String
         Try
             InicializaVariables()
@@ -150,7 +136,6 @@ Module ValidadorCFDI
             strOriginal = System.IO.File.ReadAllText(mRutaArchivo)
             objReader = New System.IO.StreamReader(mRutaArchivo)
 
-            validarFechaSat = musarfirmaSat
             import11 = LeerIni("OMITIR_VALIDAR_XSD")
 
             XmlRespuesta = "<?xml version=""1.0"" encoding=""UTF-8""?>" &
@@ -165,8 +150,6 @@ Module ValidadorCFDI
                 uuid = FirmaSAT.Sat.GetXmlAttribute(mRutaArchivo, "UUID", "tfd:TimbreFiscalDigital")
 
             Else
-                version = CStr(FirmaSAT.Sat.XmlReceiptVersion(mRutaArchivo))
-
                 If version >= 30 Then
                     If version >= 30 And version <= 32 Then
                         rfcEmisor = FirmaSAT.Sat.GetXmlAttribute(mRutaArchivo, "rfc", "cfdi:Emisor")
@@ -214,12 +197,12 @@ Module ValidadorCFDI
                     ok = "1"
                     okRef = "El documento XML no se encuentra en codificaión UTF8"
                     indice = InStr(XmlRespuesta, "</ValidacionCFDI>")
-                    XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<Ok>" & ok.ToString & "</Ok><OkRef>" & okRef & "</OkRef>")
+                    XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<Ok>" & ok & "</Ok><OkRef>" & okRef & "</OkRef>")
                 End If
                 objReader.Close()
 
                 If import11 = 0 Then
-                    If validarFechaSat Then
+                    If musarfirmaSat Then
                         'Se realiza la validación de acuerdo a las disposiciones del SAT 
                         patron = FirmaSAT.Sat.ValidateXml(mRutaArchivo, FirmaSAT.XmlOption.Default)
                         If patron = 0 Then
@@ -239,8 +222,6 @@ Module ValidadorCFDI
                         Else
                             indice = InStr(XmlRespuesta, "</ValidacionCFDI>")
                             XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<ValidacionEstructura>Invalido</ValidacionEstructura>")
-                            ok = ok
-                            okRef = okRef
                         End If
 
                     End If
@@ -366,7 +347,7 @@ Module ValidadorCFDI
 
                 rfcEmisor = rfcEmisor.Replace("&", "&amp;")
                 rfcReceptor = rfcReceptor.Replace("&", "&amp;")
-                cadenauuid = "?re=" & rfcEmisor & "&rr=" & rfcReceptor & "&tt=" & total.ToString & "&id=" & uuid
+                cadenauuid = "?re=" & rfcEmisor & "&rr=" & rfcReceptor & "&tt=" & total & "&id=" & uuid
                 indice = InStr(XmlRespuesta, "</ValidacionCFDI>")
                 estadoCfdi = ValidaUuid(cadenauuid)
                 XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<EstadoCFDI>" & estadoCfdi & "</EstadoCFDI>")
@@ -390,7 +371,7 @@ Module ValidadorCFDI
             okRef = ex.Message & ", " & okRef
         Finally
             indice = InStr(XmlRespuesta, "</ValidacionCFDI>")
-            XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<Ok>" & ok.ToString & "</Ok><OkRef>" & okRef.ToString & "</OkRef>")
+            XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<Ok>" & ok & "</Ok><OkRef>" & okRef & "</OkRef>")
         End Try
     End Sub
 
@@ -414,7 +395,7 @@ Module ValidadorCFDI
         Try
             ServicePointManager.ServerCertificateValidationCallback = AddressOf validarCertificado
             Dim obj As New wsSat.ConsultaCFDIService
-            Dim ObjetoComplejo As New wsSat.Acuse
+            Dim ObjetoComplejo As wsSat.Acuse
 
             obj.Credentials = CredentialCache.DefaultCredentials
             ObjetoComplejo = obj.Consulta(cadenauuid)
@@ -441,7 +422,6 @@ Module ValidadorCFDI
             Dim certificadoStr As String = ""
             Dim certificadoBase64 As String = ""
             Dim version As String
-            Dim comprobante As String
             Dim noCertificado As String = ""
             Dim desde As String
             Dim hasta As String
@@ -522,7 +502,6 @@ Module ValidadorCFDI
             Dim serieCertificado As String
             Dim nombre As String
             Dim desde As String
-            Dim hasta As String
             Dim organizacion As String
             Dim version As Object = FirmaSAT.Sat.XmlReceiptVersion(mRutaArchivo)
             If version >= 30 Then
@@ -612,7 +591,7 @@ Module ValidadorCFDI
 
             Dim salida As String
             salida = "<FechaTimbrado>" & If(fechatimbrado.Length > 0, System.DateTime.Parse(fechatimbrado).ToString("yyyy-MM-dd"), "") & "</FechaTimbrado>" &
-            "<Total>" & total.ToString & "</Total>" &
+            "<Total>" & total & "</Total>" &
             "<Moneda>" & moneda & "</Moneda>" &
             "<TipoCambio>" & tipocambio & "</TipoCambio>"
             salida = Replace(salida, "!NO MATCH!", "")
@@ -706,8 +685,6 @@ Module ValidadorCFDI
 
         Dim cadenaOriginal As SelloCFDI.SelloCFDI = New SelloCFDI.SelloCFDI()
         Dim cadenaResult As String
-
-        cadenaOriginal = New SelloCFDI.SelloCFDI
         cadenaResult = cadenaOriginal.ObtenerCadenaOriginal(rutaXml, rutaXslt)
         m_CadenaOriginal = cadenaResult
         Dim rutaArchivoCadena As String
@@ -729,35 +706,27 @@ Module ValidadorCFDI
         End While
         certiFormateado = certiFormateado & "-----END CERTIFICATE-----"
         Dim publicKey As String
-        Dim publicKeyFormat As System.Text.UTF8Encoding = New System.Text.UTF8Encoding(False)
         'Se cra el texto del certificado en utf8
         ConstruirArchivoTextoSinBom(rutaArchivoCerti, certiFormateado)
-        Dim strArg2 As String
-        strArg2 = "x509 -in """ & rutaArchivoCerti & """ -pubkey -noout"
-
-        Dim strExe2 As String
-        strExe2 = System.Windows.Forms.Application.StartupPath & "\openssl.exe"
+        strArg = "x509 -in """ & rutaArchivoCerti & """ -pubkey -noout"
 
         'Obtenemos la llave pública del certificado
-        publicKey = Ejecutar(strExe2, strArg2)
+        publicKey = Ejecutar(strExe, strArg)
 
-        Dim llave As String
-        llave = ""
-        llave = publicKey & certiFormateado
-        ConstruirArchivoTextoSinBom(rutaArchivoCerti2, llave)
+        ConstruirArchivoTextoSinBom(rutaArchivoCerti2, publicKey & certiFormateado)
         If Not (My.Computer.FileSystem.FileExists(rutaArchivoCerti2) AndAlso My.Computer.FileSystem.FileExists(rutaArchivoSelloBin)) OrElse Not My.Computer.FileSystem.FileExists(rutaArchivoCadena) Then
             Threading.Thread.Sleep(2000)
         End If
         If version >= 30 And version <= 32 Then
-            strArg2 = "dgst -sha1 -verify """ & rutaArchivoCerti2 & """ -signature """ & rutaArchivoSelloBin & """ """ & rutaArchivoCadena & """"
+            strArg = "dgst -sha1 -verify """ & rutaArchivoCerti2 & """ -signature """ & rutaArchivoSelloBin & """ """ & rutaArchivoCadena & """"
         Else
-            strArg2 = "dgst -sha256 -verify """ & rutaArchivoCerti2 & """ -signature """ & rutaArchivoSelloBin & """ """ & rutaArchivoCadena & """"
+            strArg = "dgst -sha256 -verify """ & rutaArchivoCerti2 & """ -signature """ & rutaArchivoSelloBin & """ """ & rutaArchivoCadena & """"
 
         End If
 
         Dim resAprobacion As String
         'Validamos el sello con la llave pública
-        resAprobacion = Ejecutar(strExe2, strArg2)
+        resAprobacion = Ejecutar(strExe, strArg)
         If resAprobacion.Contains("Verified OK") Then
             ValidaSello = 0
         Else
@@ -814,8 +783,7 @@ Module ValidadorCFDI
         Try
             Dim proc As System.Diagnostics.Process = System.Diagnostics.Process.Start(pInfo)
             Dim myOutput As System.IO.StreamReader = proc.StandardOutput
-            Dim myOutReader As String = myOutput.ReadToEnd()
-            sSalida = myOutReader
+            sSalida = myOutput.ReadToEnd()
             myOutput.Close()
             proc.WaitForExit()
             proc.Close()
@@ -852,7 +820,6 @@ Module ValidadorCFDI
         stringreceipt = Replace(stringreceipt, "&#xA;", "")
         Dim archivoxsd As String
         Dim archxsdtfd As String
-        Dim archxsdnom As String
         Dim archivosdev As String
         Dim archivovehiculos As String
         Dim version As String
@@ -879,7 +846,6 @@ Module ValidadorCFDI
             archivosdev = "\donat11.xsd "
         End If
 
-        archxsdnom = "\nomina11.xsd "
         If stringreceipt.IndexOf("\ventavehiculos.xsd ") >= 0 Then
             archivovehiculos = "\ventavehiculos.xsd "
         Else
@@ -927,7 +893,7 @@ Module ValidadorCFDI
         longitud = cadena.Length()
         index = stringreceipt.IndexOf(cadena)
         If index > 0 Then
-            fin = stringreceipt.IndexOf("""", index + 22) + 1
+            fin = stringreceipt.IndexOf("""", index + longitud) + 1
             stringreceipt = stringreceipt.Remove(index, fin - index)
             stringreceipt = stringreceipt.Insert(index, schemaL)
         Else
@@ -940,7 +906,6 @@ Module ValidadorCFDI
 
         'ubicar la ruta del schema locater para el TFD
         cadena2 = "xsi:schemaLocation=""http://www.sat.gob.mx/TimbreFiscalDigital " & rutaxsd & archxsdtfd & """"
-        longitud = cadena2.Length
         index = stringreceipt.IndexOf("xsi:schemaLocation=""http://www.sat.gob.mx/TimbreFiscalDigital")
         If index > 0 Then
             fin = stringreceipt.IndexOf("""", index + 20) + 1
