@@ -15,7 +15,7 @@ Module ValidadorCFDI
     Dim m_CadenaOriginal As String
     Dim ValidarTFD As Boolean
     Sub Main(ByVal args() As String)
-        Dim arg1, arg2 As String
+        Dim arg1 As String
         Dim mrutaCer As String
         Dim MusarfirmaSat As Boolean = False
         Dim reintentar As Boolean = False
@@ -32,10 +32,10 @@ Module ValidadorCFDI
 
             If args.Length > 0 Then
                 arg1 = args(0)
-                arg2 = Application.StartupPath & "\CertificadosPAC"
+                mrutaCer = Application.StartupPath & "\CertificadosPAC"
 
 
-                If IO.File.Exists(arg1) And IO.Directory.Exists(arg2) Then
+                If IO.File.Exists(arg1) And IO.Directory.Exists(mrutaCer) Then
                     mRutaArchivo = arg1
                     xmlDoc = IO.File.ReadAllText(mRutaArchivo)
                     Dim posRet As Integer = xmlDoc.IndexOf("<?xml")
@@ -52,14 +52,14 @@ Module ValidadorCFDI
                         bValidaBR = True
                     End If
 
-                    Validar(arg1, arg2, MusarfirmaSat, bValidaBR)
+                    Validar(arg1, mrutaCer, MusarfirmaSat, bValidaBR)
 
                     If ok <> "" And reintentar Then
                         ok = ""
                         okRef = ""
                         XmlRespuesta = ""
                         MusarfirmaSat = Not MusarfirmaSat
-                        Validar(arg1, arg2, MusarfirmaSat, bValidaBR)
+                        Validar(arg1, mrutaCer, MusarfirmaSat, bValidaBR)
                     End If
 
                     If args.Length = 2 Then
@@ -108,7 +108,7 @@ Module ValidadorCFDI
     Public Sub Validar(ByVal mRutaArchivo As String, ByVal mrutaCer As String, ByVal musarfirmaSat As Boolean, ByVal TFDTieneCaracter As Boolean)
 
         Dim strOriginal As String
-        Dim patron As Long
+        Dim codigoEstructura As Long
         Dim version As String
         Dim objReader As System.IO.StreamReader
         Dim cadenaOriginal As String
@@ -118,11 +118,11 @@ Module ValidadorCFDI
         Dim rfcReceptor As String
         Dim total As String
         Dim cadenauuid As String
-        Dim cadenaorig2 As String = ""
+        Dim cadenaOriginalTfd As String = ""
         Dim fechacomprobante As String
         Dim fechatimbrado As Date
         Dim estadoCfdi As String
-        Dim import11 As Boolean = False
+        Dim omitirValidarXsd As Boolean = False
         Dim obtenerValidez As Long
         Dim validarCert As Boolean
         Dim serieCertificado As String
@@ -136,7 +136,7 @@ Module ValidadorCFDI
             strOriginal = System.IO.File.ReadAllText(mRutaArchivo)
             objReader = New System.IO.StreamReader(mRutaArchivo)
 
-            import11 = LeerIni("OMITIR_VALIDAR_XSD")
+            omitirValidarXsd = LeerIni("OMITIR_VALIDAR_XSD")
 
             XmlRespuesta = "<?xml version=""1.0"" encoding=""UTF-8""?>" &
                     "<ValidacionCFDI></ValidacionCFDI>"
@@ -201,18 +201,18 @@ Module ValidadorCFDI
                 End If
                 objReader.Close()
 
-                If import11 = 0 Then
+                If omitirValidarXsd = 0 Then
                     If musarfirmaSat Then
                         'Se realiza la validación de acuerdo a las disposiciones del SAT 
-                        patron = FirmaSAT.Sat.ValidateXml(mRutaArchivo, FirmaSAT.XmlOption.Default)
-                        If patron = 0 Then
+                        codigoEstructura = FirmaSAT.Sat.ValidateXml(mRutaArchivo, FirmaSAT.XmlOption.Default)
+                        If codigoEstructura = 0 Then
                             'Se ha pasado la validación de acuerdo a las disposiciones del SAT
                             indice = InStr(XmlRespuesta, "</ValidacionCFDI>")
                             XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<ValidacionEstructura>Valido</ValidacionEstructura>")
                         Else
                             indice = InStr(XmlRespuesta, "</ValidacionCFDI>")
                             XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<ValidacionEstructura>Invalido</ValidacionEstructura>")
-                            ok = CStr(patron)
+                            ok = CStr(codigoEstructura)
                             okRef = okRef & FirmaSAT.General.ErrorLookup(ok)
                         End If
                     Else
@@ -302,11 +302,11 @@ Module ValidadorCFDI
 
                 'Cuando el SAT indica que los comprobantes son validos, se valida contra la cadena original del complemento TimbreFiscalDigital generada por la aplicacion
                 'Para ello se usa la hoja de estilo que se ha establecido
-                cadenaorig2 = FirmaSAT.Tfd.MakePipeStringFromXml(mRutaArchivo)
+                cadenaOriginalTfd = FirmaSAT.Tfd.MakePipeStringFromXml(mRutaArchivo)
                 Dim rutadelCert As String
                 rutadelCert = RutaCertificadoPac(mrutaCer, serieCertificado)
                 indice = InStr(XmlRespuesta, "</ValidacionCFDI>")
-                XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<TFDCadenaOriginal>" & cadenaorig2 & "</TFDCadenaOriginal>")
+                XmlRespuesta = XmlRespuesta.Insert(indice - 1, "<TFDCadenaOriginal>" & cadenaOriginalTfd & "</TFDCadenaOriginal>")
                 If ValidarTFD And Not TFDTieneCaracter Then
                     If IO.File.Exists(rutadelCert) Then
                         indice = InStr(XmlRespuesta, "</ValidacionCFDI>")
@@ -394,13 +394,13 @@ Module ValidadorCFDI
     Function ValidaUuid(ByVal cadenauuid As String) As String
         Try
             ServicePointManager.ServerCertificateValidationCallback = AddressOf validarCertificado
-            Dim obj As New wsSat.ConsultaCFDIService
-            Dim ObjetoComplejo As wsSat.Acuse
+            Dim servicioValidadorSAT As New wsSat.ConsultaCFDIService
+            Dim acuse As wsSat.Acuse
 
-            obj.Credentials = CredentialCache.DefaultCredentials
-            ObjetoComplejo = obj.Consulta(cadenauuid)
+            servicioValidadorSAT.Credentials = CredentialCache.DefaultCredentials
+            acuse = servicioValidadorSAT.Consulta(cadenauuid)
 
-            ValidaUuid = ObjetoComplejo.Estado
+            ValidaUuid = acuse.Estado
         Catch ex As Exception
 
             ok = 5
@@ -419,7 +419,7 @@ Module ValidadorCFDI
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
             Dim certificadoHex As String = ""
-            Dim certificadoStr As String = ""
+            Dim serieDecodificada As String = ""
             Dim certificadoBase64 As String = ""
             Dim version As String
             Dim noCertificado As String = ""
@@ -439,13 +439,12 @@ Module ValidadorCFDI
                     fechacomprobante = FirmaSAT.Sat.GetXmlAttribute(rutaArchivo, "Fecha", "Comprobante")
                 End If
             End If
-            certificadoBase64 = LTrim(RTrim(certificadoBase64))
+            certificadoBase64 = Trim(certificadoBase64)
 
             certificadoHex = CryptoSysPKI.X509.QueryCert(certificadoBase64, "serialnumber")
             For i As Integer = 0 To certificadoHex.Length - 1 Step 2
-                certificadoStr += ChrW(CInt("&H" & certificadoHex.Substring(i, 2)))
+                serieDecodificada += ChrW(CInt("&H" & certificadoHex.Substring(i, 2)))
             Next
-            certificadoHex = certificadoStr
 
             If noCertificado.Trim.Length > 0 Then
 
@@ -455,7 +454,7 @@ Module ValidadorCFDI
 
                 DatosCertificadoEmisor = "<CertificadoEmisor>" &
                                         "<CertificadoReportado>" & noCertificado & "</CertificadoReportado>" &
-                                        "<CertificadoUsado>" & certificadoHex & "</CertificadoUsado>" &
+                                        "<CertificadoUsado>" & serieDecodificada & "</CertificadoUsado>" &
                                         "<ValidoDesde>" & desde & "</ValidoDesde>" &
                                         "<ValidoHasta>" & hasta & "</ValidoHasta>" &
                                         "<NombreEmisor>" & ValidaCaracteres(Nombre) & "</NombreEmisor>" &
@@ -683,9 +682,9 @@ Module ValidadorCFDI
 
         'Obtención de Cadena Original
 
-        Dim cadenaOriginal As SelloCFDI.SelloCFDI = New SelloCFDI.SelloCFDI()
+        Dim libreriaSellos As SelloCFDI.SelloCFDI = New SelloCFDI.SelloCFDI()
         Dim cadenaResult As String
-        cadenaResult = cadenaOriginal.ObtenerCadenaOriginal(rutaXml, rutaXslt)
+        cadenaResult = libreriaSellos.ObtenerCadenaOriginal(rutaXml, rutaXslt)
         m_CadenaOriginal = cadenaResult
         Dim rutaArchivoCadena As String
         rutaArchivoCadena = rutaApp & "\cadenaoriginal.txt"
@@ -696,9 +695,9 @@ Module ValidadorCFDI
         Dim certiFormateado As String
         certiFormateado = ""
         Dim rutaArchivoCerti As String
-        Dim rutaArchivoCerti2 As String
+        Dim rutaArchivoLlave As String
         rutaArchivoCerti = rutaApp & "\certificado.txt"
-        rutaArchivoCerti2 = rutaApp & "\certificado2.txt"
+        rutaArchivoLlave = rutaApp & "\certificado2.txt"
         certiFormateado = "-----BEGIN CERTIFICATE-----" & vbCrLf
         While certiBase64.Length > 0
             certiFormateado = certiFormateado & Mid(certiBase64, 1, 64) & vbCrLf
@@ -713,14 +712,14 @@ Module ValidadorCFDI
         'Obtenemos la llave pública del certificado
         publicKey = Ejecutar(strExe, strArg)
 
-        ConstruirArchivoTextoSinBom(rutaArchivoCerti2, publicKey & certiFormateado)
-        If Not (My.Computer.FileSystem.FileExists(rutaArchivoCerti2) AndAlso My.Computer.FileSystem.FileExists(rutaArchivoSelloBin)) OrElse Not My.Computer.FileSystem.FileExists(rutaArchivoCadena) Then
+        ConstruirArchivoTextoSinBom(rutaArchivoLlave, publicKey & certiFormateado)
+        If Not (My.Computer.FileSystem.FileExists(rutaArchivoLlave) AndAlso My.Computer.FileSystem.FileExists(rutaArchivoSelloBin)) OrElse Not My.Computer.FileSystem.FileExists(rutaArchivoCadena) Then
             Threading.Thread.Sleep(2000)
         End If
         If version >= 30 And version <= 32 Then
-            strArg = "dgst -sha1 -verify """ & rutaArchivoCerti2 & """ -signature """ & rutaArchivoSelloBin & """ """ & rutaArchivoCadena & """"
+            strArg = "dgst -sha1 -verify """ & rutaArchivoLlave & """ -signature """ & rutaArchivoSelloBin & """ """ & rutaArchivoCadena & """"
         Else
-            strArg = "dgst -sha256 -verify """ & rutaArchivoCerti2 & """ -signature """ & rutaArchivoSelloBin & """ """ & rutaArchivoCadena & """"
+            strArg = "dgst -sha256 -verify """ & rutaArchivoLlave & """ -signature """ & rutaArchivoSelloBin & """ """ & rutaArchivoCadena & """"
 
         End If
 
@@ -757,10 +756,10 @@ Module ValidadorCFDI
     Public Sub ConstruirArchivoTextoUTF8(ByVal fileName As String,
            ByVal data As String)
         Try
-            Dim utf8WithoutBom As New System.Text.UTF8Encoding(True)
+            Dim utf8WithBom As New System.Text.UTF8Encoding(True)
             ' Create the file.
             Dim fs As New System.IO.FileStream(fileName, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-            Dim sw As New System.IO.StreamWriter(fs, utf8WithoutBom)
+            Dim sw As New System.IO.StreamWriter(fs, utf8WithBom)
             ' Add some information to the file.
             sw.Write(data)
             sw.Close()
@@ -820,7 +819,7 @@ Module ValidadorCFDI
         stringreceipt = Replace(stringreceipt, "&#xA;", "")
         Dim archivoxsd As String
         Dim archxsdtfd As String
-        Dim archivosdev As String
+        Dim archivodonat As String
         Dim archivovehiculos As String
         Dim version As String
         version = FirmaSAT.Sat.XmlReceiptVersion(rutaXml)
@@ -841,9 +840,9 @@ Module ValidadorCFDI
         End If
 
         If stringreceipt.IndexOf("\donat.xsd ") >= 0 Then
-            archivosdev = "\donat.xsd "
+            archivodonat = "\donat.xsd "
         Else
-            archivosdev = "\donat11.xsd "
+            archivodonat = "\donat11.xsd "
         End If
 
         If stringreceipt.IndexOf("\ventavehiculos.xsd ") >= 0 Then
@@ -886,8 +885,8 @@ Module ValidadorCFDI
             "\renovacionysustitucionvehiculos.xsd http://www.sat.gob.mx/arteantiguedades " & rutaxsd & "\obrasarteantiguedades.xsd http://www.sat.gob.mx/acreditamiento " & rutaxsd &
             "\AcreditamientoIEPS10.xsd http://www.sat.gob.mx/ComercioExterior " & rutaxsd & "\ComercioExterior10.xsd http://www.sat.gob.mx/ComercioExterior11 " & rutaxsd &
             "\ComercioExterior11.xsd http://www.sat.gob.mx/EstadoDeCuentaCombustible " & rutaxsd & "\ecc11.xsd http://www.sat.gob.mx/EstadoDeCuentaCombustible12 " & rutaxsd & "\ecc12.xsd http://www.sat.gob.mx/Pagos " &
-            rutaxsd & "\Pagos10.xsd http://www.sat.gob.mx/Pagos20 " & rutaxsd & "\Pagos20.xsd http://www.sat.gob.mx/CartaPorte20 " & rutaxsd & "\CartaPorte20.xsd http://www.sat.gob.mx/cfd/3 " & rutaxsd & archivoxsd & "http://www.sat.gob.mx/cfd/4 " & rutaxsd & archivoxsd & "http://www.sat.gob.mx/donat " & rutaxsd & archivosdev & "http://www.sat.gob.mx/donat " & rutaxsd &
-            archivosdev & "http://www.sat.gob.mx/ine " & rutaxsd & "\INE11.xsd http://www.sat.gob.mx/ventavehiculos " & rutaxsd & archivovehiculos &
+            rutaxsd & "\Pagos10.xsd http://www.sat.gob.mx/Pagos20 " & rutaxsd & "\Pagos20.xsd http://www.sat.gob.mx/CartaPorte20 " & rutaxsd & "\CartaPorte20.xsd http://www.sat.gob.mx/cfd/3 " & rutaxsd & archivoxsd & "http://www.sat.gob.mx/cfd/4 " & rutaxsd & archivoxsd & "http://www.sat.gob.mx/donat " & rutaxsd & archivodonat & "http://www.sat.gob.mx/donat " & rutaxsd &
+            archivodonat & "http://www.sat.gob.mx/ine " & rutaxsd & "\INE11.xsd http://www.sat.gob.mx/ventavehiculos " & rutaxsd & archivovehiculos &
             "http://www.sat.gob.mx/TimbreFiscalDigital " & rutaxsd & archxsdtfd & """"
         cadena = "xmlns:schemaLocation="""
         longitud = cadena.Length()
