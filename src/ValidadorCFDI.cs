@@ -119,32 +119,29 @@ namespace ValidadorCFDI
 
         public static void Validar(string mRutaArchivo, string mrutaCer, bool musarfirmaSat, bool TFDTieneCaracter)
         {
-            StreamReader sr_Renamed;
+            StreamReader sr;
             string NoSerieConFormato = null;
-            long numVal;
-            string satmessage, rutasat;
-            string quema;
-            bool esTFD = false;
+            long codigoEstructura;
+            string cadenaOriginalTfd, rutadelCert;
+            string strOriginal;
+            bool omitirValidarXsd = false;
             string systemCadena = "";
             long posicion, codigo;
             long valSelloSat;
-            bool Usasxlt;
-            string RfcEmisor = null, RfcReceptor = null, Total = null, UUID = null, MyString = null;
+            string RfcEmisor = null, RfcReceptor = null, Total = null, UUID = null, fechacomprobante = null;
             long indicePosicion;
-            Exception ex;
 
             try
             {
                 InicializaVariables();
-                quema = File.ReadAllText(mRutaArchivo);
-                sr_Renamed = new StreamReader(mRutaArchivo);
-                Usasxlt = musarfirmaSat;
+                strOriginal = File.ReadAllText(mRutaArchivo);
+                sr = new StreamReader(mRutaArchivo);
                 //Indica si se omite la validación contra los esquemas XSD
-                esTFD = LeerIni("OMITIR_VALIDAR_XSD") != 0;
+                omitirValidarXsd = LeerIni("OMITIR_VALIDAR_XSD") != 0;
                 XmlRespuesta = "<?xml version=\"1.0\" encoding=\"UTF-8\"?><ValidacionCFDI></ValidacionCFDI>";
                 //Se obtiene la versión del CFDI
                 string version = Convert.ToString(Sat.XmlReceiptVersion(mRutaArchivo));
-                indicePosicion = quema.IndexOf("retenciones:Retenciones");
+                indicePosicion = strOriginal.IndexOf("retenciones:Retenciones");
                 if (indicePosicion > 0)
                 {
                     RfcEmisor = Sat.GetXmlAttribute(mRutaArchivo, "rfc", "cfdi:Emisor");
@@ -203,8 +200,8 @@ namespace ValidadorCFDI
                         }
                     }
 
-                    sr_Renamed.Peek();
-                    if (sr_Renamed.CurrentEncoding.GetType().ToString() == "System.Text.UTF8Encoding")
+                    sr.Peek();
+                    if (sr.CurrentEncoding.GetType().ToString() == "System.Text.UTF8Encoding")
                     {
                         posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
                         XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, @"<Codificacion>UTF8</Codificacion>");
@@ -216,14 +213,14 @@ namespace ValidadorCFDI
                         posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
                         XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, "<Ok>" + ok.ToString() + "</Ok><OkRef>" + okRef + "</OkRef>");
                     }
-                    sr_Renamed.Close();
+                    sr.Close();
 
-                    if (!esTFD)
+                    if (!omitirValidarXsd)
                     {
-                        if (Usasxlt)
+                        if (musarfirmaSat)
                         {
-                            numVal = Sat.ValidateXml(mRutaArchivo);
-                            if (numVal == 0L)
+                            codigoEstructura = Sat.ValidateXml(mRutaArchivo);
+                            if (codigoEstructura == 0L)
                             {
                                 posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
                                 XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, @"<ValidacionEstructura>Valido</ValidacionEstructura>");
@@ -232,7 +229,7 @@ namespace ValidadorCFDI
                             {
                                 posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
                                 XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, @"<ValidacionEstructura>Invalido</ValidacionEstructura>");
-                                ok = Convert.ToString(numVal);
+                                ok = Convert.ToString(codigoEstructura);
                                 okRef += General.ErrorLookup((int)Conversion.Val(ok));
                             }
                         }
@@ -252,7 +249,7 @@ namespace ValidadorCFDI
                             }
                         }
                     }
-                    if (Usasxlt)
+                    if (musarfirmaSat)
                         codigo = Sat.VerifySignature(mRutaArchivo);
                     else
                     {
@@ -268,7 +265,7 @@ namespace ValidadorCFDI
                     {
                         posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
                         XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, @"<ValidacionSelloCFD>Invalido</ValidacionSelloCFD>");
-                        if (Usasxlt)
+                        if (musarfirmaSat)
                         {
                             ok = Convert.ToString(codigo);
                             okRef = General.ErrorLookup((int)Conversion.Val(ok)) + ", " + okRef;
@@ -288,7 +285,7 @@ namespace ValidadorCFDI
                         XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, "<SelloCFD>" + Sat.GetXmlAttribute(mRutaArchivo, "selloCFD", "tfd:TimbreFiscalDigital") + "</SelloCFD>");
                     }
 
-                    if (Usasxlt)
+                    if (musarfirmaSat)
                     {
                         systemCadena = Sat.MakePipeStringFromXml(mRutaArchivo).Replace("&", "&amp;");
                         systemCadena = systemCadena.Replace("<", "&lt;");
@@ -315,29 +312,29 @@ namespace ValidadorCFDI
                     }
 
                     if (Convert.ToDouble(version) >= 33)
-                        MyString = Sat.GetXmlAttribute(mRutaArchivo, "Fecha", "Comprobante");
+                        fechacomprobante = Sat.GetXmlAttribute(mRutaArchivo, "Fecha", "Comprobante");
                     else
                     {
-                        MyString = Sat.GetXmlAttribute(mRutaArchivo, "fecha", "Comprobante");
+                        fechacomprobante = Sat.GetXmlAttribute(mRutaArchivo, "fecha", "Comprobante");
                     }
 
 
                     posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
-                    XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, "<FechaEmisionCFDI>" + ((MyString.Length > 0) ? DateTime.Parse(MyString).ToString("yyyy-MM-dd") : "") + "</FechaEmisionCFDI>");
+                    XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, "<FechaEmisionCFDI>" + ((fechacomprobante.Length > 0) ? DateTime.Parse(fechacomprobante).ToString("yyyy-MM-dd") : "") + "</FechaEmisionCFDI>");
                     posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
                     XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, DatosCertificadoEmisor(mRutaArchivo));
-                    satmessage = Tfd.MakePipeStringFromXml(mRutaArchivo);
-                    rutasat = mrutaCer + @"\" + NoSerieConFormato + ".cer";
+                    cadenaOriginalTfd = Tfd.MakePipeStringFromXml(mRutaArchivo);
+                    rutadelCert = mrutaCer + @"\" + NoSerieConFormato + ".cer";
                     posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
-                    XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, "<TFDCadenaOriginal>" + satmessage + "</TFDCadenaOriginal>");
+                    XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, "<TFDCadenaOriginal>" + cadenaOriginalTfd + "</TFDCadenaOriginal>");
                     if (ValidarTFD & !TFDTieneCaracter)
                     {
-                        if (File.Exists(rutasat) && RutaDentroDeCarpeta(mrutaCer, rutasat))
+                        if (File.Exists(rutadelCert) && RutaDentroDeCarpeta(mrutaCer, rutadelCert))
                         {
                             posicion = Strings.InStr(XmlRespuesta, "</ValidacionCFDI>", CompareMethod.Binary);
                             XmlRespuesta = XmlRespuesta.Insert((int)posicion - 1, DatosCertificadoPac(mrutaCer, mRutaArchivo));
                             if (ValidarTFD)
-                                valSelloSat = Tfd.VerifySignature(mRutaArchivo, rutasat);
+                                valSelloSat = Tfd.VerifySignature(mRutaArchivo, rutadelCert);
                             else
                             {
                                 valSelloSat = 1;
@@ -396,9 +393,8 @@ namespace ValidadorCFDI
                 }
                 return;
             }
-            catch (Exception exMacro)
+            catch (Exception ex)
             {
-                ex = exMacro;
                 ok = Convert.ToString(300);
                 okRef = ex.Message + ", " + okRef;
                 return;
@@ -466,7 +462,6 @@ namespace ValidadorCFDI
             DateTime FechaEmision, FechaHasta, FechaDesde;
             string xmlType;
             int x;
-            Exception ex;
 
             string NoSerie,
             ValidoHasta,
@@ -529,9 +524,8 @@ namespace ValidadorCFDI
                 okRef = "Error al extraer el certificado, " + okRef;
                 return resultado;
             }
-            catch (Exception exMacro)
+            catch (Exception ex)
             {
-                ex = exMacro;
                 ok = Convert.ToString(7);
                 okRef = ex.Message + ", " + okRef;
                 throw new ArgumentException(okRef);
@@ -544,7 +538,6 @@ namespace ValidadorCFDI
             object xmlType;
             DateTime Fecha_Timbrado, FechaTimbradoComparar, FechaDesde, FechaHasta;
             string ValidoDesde, OrganizacionContrata, NoSerie;
-            Exception ex;
 
             ValidoDesde = "";
             NoSerieConFormato = "";
@@ -601,9 +594,8 @@ namespace ValidadorCFDI
                 }
                 return resultado;
             }
-            catch (Exception exMacro)
+            catch (Exception ex)
             {
-                ex = exMacro;
                 ok = Convert.ToString(201);
                 okRef = ex.Message + ", " + okRef;
                 throw new ArgumentException(okRef);
@@ -663,10 +655,10 @@ namespace ValidadorCFDI
 
         private static byte ValidaSello(string rutaXml)
         {
-            string acuse, cadenaOriginal;
+            string selloFormateado, cadenaOriginal;
             string certificado = null, archivoSello, rutaSello;
             string xmlVersion = null;
-            string tmpString1;
+            string publicKey;
             string archivoValidarSello;
             string archivoCer;
             string archivoCertificadoPem;
@@ -707,16 +699,16 @@ namespace ValidadorCFDI
                 }
             }
 
-            acuse = "";
+            selloFormateado = "";
             archivoSello = directorioExe + @"\sello.txt";
             rutaSello = directorioExe + @"\sellobin.txt";
             while (sello.Length > 0)
             {
-                acuse = acuse + Strings.Mid(sello, 1, 76) + "\r\n";
+                selloFormateado = selloFormateado + Strings.Mid(sello, 1, 76) + "\r\n";
                 sello = Strings.Mid(sello, 77);
             }
 
-            ConstruirArchivoTextoSinBom(archivoSello, acuse);
+            ConstruirArchivoTextoSinBom(archivoSello, selloFormateado);
 
             rutaOpenSSL = directorioExe + @"\openssl.exe";
             regreso = "enc -base64 -d -in \"" + archivoSello + "\" -out \"" + rutaSello + "\"";
@@ -747,8 +739,8 @@ namespace ValidadorCFDI
 
             comandoOpenSSL = "x509 -in \"" + archivoCerPem + "\" -pubkey -noout";
             string programa = directorioExe + @"\openssl.exe";
-            tmpString1 = Ejecutar(programa, comandoOpenSSL);
-            string cerTemp = tmpString1 + archivoCer;
+            publicKey = Ejecutar(programa, comandoOpenSSL);
+            string cerTemp = publicKey + archivoCer;
             ConstruirArchivoTextoSinBom(archivoCertificadoPem, cerTemp);
 
             if (My.MyProject.Computer.FileSystem.FileExists(archivoCertificadoPem) && My.MyProject.Computer.FileSystem.FileExists(rutaSello))
@@ -841,7 +833,7 @@ namespace ValidadorCFDI
 
         private static bool validaEstructura(string rutaXml)
         {
-            string cfdi = null, tdf = null, llavecfdi, llavetfd;
+            string cfdi = null, archxsdtfd = null, archivodonat, archivovehiculos;
             int inicio, fin, inicioNS, finNS, inicioTFD, finTFD;
             MemoryStream ms;
             string rutaDownload = Application.StartupPath + @"\XSLT";
@@ -856,22 +848,22 @@ namespace ValidadorCFDI
                 if ((Convert.ToDouble(comp) >= 30 & Convert.ToDouble(comp) <= 32))
                 {
                     cfdi = "\\cfdv32.xsd ";
-                    tdf = "\\TimbreFiscalDigital.xsd";
+                    archxsdtfd = "\\TimbreFiscalDigital.xsd";
                 }
                 else
                 {
                     cfdi = "\\cfdv33.xsd ";
-                    tdf = "\\TimbreFiscalDigitalv11.xsd";
+                    archxsdtfd = "\\TimbreFiscalDigitalv11.xsd";
                 }
             }
             if (contenidoXml.IndexOf("\\donat.xsd ") >= 0)
-                llavecfdi = "\\donat.xsd ";
+                archivodonat = "\\donat.xsd ";
             else
-                llavecfdi = "\\donat11.xsd ";
+                archivodonat = "\\donat11.xsd ";
             if (contenidoXml.IndexOf("\\ventavehiculos.xsd ") >= 0)
-                llavetfd = "\\ventavehiculos.xsd ";
+                archivovehiculos = "\\ventavehiculos.xsd ";
             else
-                llavetfd = "\\ventavehiculos11.xsd ";
+                archivovehiculos = "\\ventavehiculos11.xsd ";
             //ADDENDA
             inicio = contenidoXml.IndexOf("<cfdi:Addenda");
             fin = contenidoXml.IndexOf("</cfdi:Addenda>");
@@ -897,12 +889,12 @@ namespace ValidadorCFDI
                 "\\notariospublicos.xsd http://www.sat.gob.mx/vehiculousado " + rutaDownload + "\\vehiculousado.xsd http://www.sat.gob.mx/servicioparcialconstruccion " + rutaDownload + "\\servicioparcialconstruccion.xsd http://www.sat.gob.mx/certificadodestruccion " + rutaDownload +
                 "\\certificadodedestruccion.xsd http://www.sat.gob.mx/renovacionysustitucionvehiculos " + rutaDownload + "\\renovacionysustitucionvehiculos.xsd http://www.sat.gob.mx/arteantiguedades " + rutaDownload + "\\obrasarteantiguedades.xsd http://www.sat.gob.mx/acreditamiento " +
                 rutaDownload + "\\AcreditamientoIEPS10.xsd http://www.sat.gob.mx/ComercioExterior " + rutaDownload + "\\ComercioExterior10.xsd http://www.sat.gob.mx/ComercioExterior11 " + rutaDownload + "\\ComercioExterior11.xsd http://www.sat.gob.mx/EstadoDeCuentaCombustible " + rutaDownload + "\\ecc11.xsd http://www.sat.gob.mx/Pagos " + rutaDownload + "\\Pagos10.xsd http://www.sat.gob.mx/cfd/3 " +
-                rutaDownload + cfdi + "http://www.sat.gob.mx/donat " + rutaDownload + llavecfdi + "http://www.sat.gob.mx/donat " + rutaDownload + llavecfdi + "http://www.sat.gob.mx/ine " + rutaDownload + "\\INE11.xsd http://www.sat.gob.mx/ventavehiculos " + rutaDownload + llavetfd + "http://www.sat.gob.mx/ventavehiculos " + rutaDownload + llavetfd + "http://www.sat.gob.mx/TimbreFiscalDigital " + rutaDownload + tdf + "\"";
+                rutaDownload + cfdi + "http://www.sat.gob.mx/donat " + rutaDownload + archivodonat + "http://www.sat.gob.mx/donat " + rutaDownload + archivodonat + "http://www.sat.gob.mx/ine " + rutaDownload + "\\INE11.xsd http://www.sat.gob.mx/ventavehiculos " + rutaDownload + archivovehiculos + "http://www.sat.gob.mx/ventavehiculos " + rutaDownload + archivovehiculos + "http://www.sat.gob.mx/TimbreFiscalDigital " + rutaDownload + archxsdtfd + "\"";
             strEspacioNS = "xmlns:schemaLocation=\"";
             inicioNS = contenidoXml.IndexOf(strEspacioNS);
             if (inicioNS > 0)
             {
-              int finTemp = contenidoXml.IndexOf(@"""", inicioNS + 22) + 1;
+              int finTemp = contenidoXml.IndexOf(@"""", inicioNS + strEspacioNS.Length) + 1;
               fin = finTemp; finNS = finTemp;
               contenidoXml = contenidoXml.Remove(inicioNS, fin - inicioNS);
               contenidoXml = contenidoXml.Insert(inicioNS, tmpCad);
@@ -913,7 +905,7 @@ namespace ValidadorCFDI
                 finNS = contenidoXml.IndexOf(">", inicioNS);
                 contenidoXml = contenidoXml.Insert(finNS, " " + tmpCad);
             }
-            strUrlTFD = "xsi:schemaLocation=\"http://www.sat.gob.mx/TimbreFiscalDigital " + rutaDownload + tdf + @"""";
+            strUrlTFD = "xsi:schemaLocation=\"http://www.sat.gob.mx/TimbreFiscalDigital " + rutaDownload + archxsdtfd + @"""";
             inicioTFD = contenidoXml.IndexOf("xsi:schemaLocation=\"http://www.sat.gob.mx/TimbreFiscalDigital");
             if (inicioTFD > 0)
             {
