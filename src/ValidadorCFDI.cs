@@ -714,14 +714,11 @@ namespace ValidadorCFDI
             regreso = "enc -base64 -d -in \"" + archivoSello + "\" -out \"" + rutaSello + "\"";
             Ejecutar(rutaOpenSSL, regreso);
             libreriaSellos = new SelloCFDI.SelloCFDI();
-            libreriaSellos = new SelloCFDI.SelloCFDI();
             cadenaOriginal = libreriaSellos.ObtenerCadenaOriginal(rutaXml, rutaHoja);
             m_CadenaOriginal = cadenaOriginal;
 
             archivoValidarSello = directorioExe + @"\cadenaoriginal.txt";
             ConstruirArchivoTextoSinBom(archivoValidarSello, cadenaOriginal);
-            archivoCer = "";
-
             archivoCer = "-----BEGIN CERTIFICATE-----\r\n";
             while (certificado.Length > 0)
             {
@@ -729,8 +726,6 @@ namespace ValidadorCFDI
                 certificado = Strings.Mid(certificado, 65);
             }
             archivoCer += "-----END CERTIFICATE-----";
-
-            System.Text.UTF8Encoding utf8 = new System.Text.UTF8Encoding(false);
 
             string archivoCerPem;
             archivoCerPem = directorioExe + @"\certificado.txt";
@@ -813,12 +808,10 @@ namespace ValidadorCFDI
             psInfo.RedirectStandardOutput = true;
             try
             {
-                string resultadoExec;
                 Process proceso = Process.Start(psInfo);
                 StreamReader Lector = proceso.StandardOutput;
 
-                resultadoExec = Lector.ReadToEnd();
-                valor_regreso = resultadoExec;
+                valor_regreso = Lector.ReadToEnd();
                 Lector.Close();
                 proceso.WaitForExit();
                 proceso.Close();
